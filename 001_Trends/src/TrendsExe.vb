@@ -160,7 +160,7 @@ Friend Class TrendsExe
 
                             If System.IO.File.Exists(LocalPath) Then
                                 freader = My.Computer.FileSystem.GetFileInfo(LocalPath)
-                                System.IO.File.SetAttributes(LocalPath, FileAttributes.Normal)
+                                System.IO.File.SetAttributes(LocalPath, IO.FileAttributes.Normal)
                                 Workstation_file_date = freader.LastWriteTime
                             Else
                                 thebooleanvalue = False

@@ -324,7 +324,7 @@ Public Module modSettings
                         DocFolder(0) = "\\files.example\Exports\Trends\" & Microsoft.VisualBasic.Right("000" & g_Lng_SysIdNum.ToString, 3) & "\050\Personnel\"
 
                     Case ExportFileType.WindowsTemp
-                        DocFolder(0) = WinApi.WinApi.GetTempDir()
+                        DocFolder(0) = modEnvironment.GetTempDir()
 
                     Case Else
                         DocFolder(0) = "\\files.example\Exports\Trends\" & Microsoft.VisualBasic.Right("000" & g_Lng_SysIdNum.ToString, 3) & "\050\"
@@ -383,7 +383,7 @@ Public Module modSettings
                     SSQL = "SELECT DCFG_WARRFLE_PATH AS Path FROM DiskOut_Config"
 
                 Case ExportFileType.WindowsTemp
-                    DocFolder(0) = WinApi.WinApi.GetTempDir()
+                    DocFolder(0) = modEnvironment.GetTempDir()
 
 
                 Case ExportFileType.Payroll

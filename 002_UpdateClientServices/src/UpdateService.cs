@@ -122,7 +122,7 @@ namespace UpdateClient.Services
 
                 DownloadResult result = await ClientApiHelper.DownloadFile(latestBuild, savePath);
 
-                if (result.Status == DownloadStatus.CurrentlyUpToDate)
+                if (result.Status == DownloadStatus.NoUpdateAvailable)
                 {
                     UpdateProgress(_productName + " is currently up to date.", 100);
                     _logger.Information("No update available.");

@@ -43,7 +43,7 @@ namespace UpdateClient.Services.Helpers
                                                     $" -{nameof(clientSettings.SiteCode)}:{clientSettings.SiteCode}" +
                                                     $" -{nameof(clientSettings.InstallPath)}:\"{installPath}\"" +
                                                     $" -{nameof(clientSettings.ArchivePath)}:\"{clientSettings.ArchivePath}\"" +
-                                                    $" -{nameof(clientSettings.TrendsSharedPath)}:\"{clientSettings.TrendsSharedPath}";
+                                                    $" -{nameof(clientSettings.TrendsSharedPath)}:\"{clientSettings.TrendsSharedPath}\"";
                 // The method does not wait for the process, so true means only that it started.
                 updateProcess.Start();
                 return true;
@@ -76,7 +76,7 @@ namespace UpdateClient.Services.Helpers
                                                     $" -{nameof(clientSettings.SiteCode)}:{clientSettings.SiteCode}" +
                                                     $" -{nameof(clientSettings.InstallPath)}:\"{clientSettings.InstallPath}\"" +
                                                     $" -{nameof(clientSettings.ArchivePath)}:\"{clientSettings.ArchivePath}\"" +
-                                                    $" -{nameof(clientSettings.TrendsSharedPath)}:\"{clientSettings.TrendsSharedPath}";
+                                                    $" -{nameof(clientSettings.TrendsSharedPath)}:\"{clientSettings.TrendsSharedPath}\"";
                 updateProcess.Start();
                 return true;
             }

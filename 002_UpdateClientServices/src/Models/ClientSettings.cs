@@ -13,4 +13,15 @@ namespace UpdateClient.Services.Models
         public string TrendsSharedPath { get; set; }
         public List<UpdateLocation> UpdateLocations { get; set; } = new List<UpdateLocation>();
     }
+    public interface IClientSettings
+    {
+        List<UpdateLocation> UpdateLocations { get; set; }
+    }
+    /// <summary>
+    /// WebApi is the only location type, and its value is 0.
+    /// </summary>
+    public enum LocationType
+    {
+        WebApi
+    }
 }

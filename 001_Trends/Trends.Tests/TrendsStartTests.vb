@@ -1,0 +1,141 @@
+Imports System.Reflection
+
+' Trends.exe's start: the server name, the log, the server dialog, the school's settings read from
+' the Trends database (PostgreSQL from .ci/test) and the Auto-Update start. VB's settings go to a
+' registry under $HOME/.mono, so .ci/test gives the run a HOME of its own.
+Public Class TrendsStartTests
+    Public Sub New()
+        WrkDir = NewFolder() & "\"
+        NoConnect = False
+        For Each name In {"ServerName", "School_ID", "ServerPath", "ServerNM"}
+            Try
+                DeleteSetting("Trends", "Settings", name)
+            Catch ex As ArgumentException
+            End Try
+        Next
+    End Sub
+
+    Private Shared Function NewFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "trends-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    Private Shared Function Setting(ByVal name As String) As String
+        Return GetSetting("Trends", "Settings", name, "")
+    End Function
+
+    ' The one sys_info row, written through the program's DataAccess on the stand-in server.
+    Private Shared Sub SetSysInfo(ByVal id As Integer, ByVal share As String, ByVal serverName As String)
+        SaveSetting("Trends", "Settings", "ServerName", "127.0.0.1")
+        Using da As New DataAccess()
+            da.ExecuteCommand("DELETE FROM sys_info", Nothing)
+            da.ExecuteCommand("INSERT INTO sys_info VALUES (CAST(? AS integer), ?, ?)", {"@id", id.ToString(), "@path", share, "@name", serverName})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetServerTakesTheSettingElseServerNameTxtOnce()
+        Dim textFile = Path.Combine(WrkDir, "ServerName.txt")
+        File.WriteAllText(textFile, "  " & vbCrLf & "SRV-X")
+        GetServer()
+        Assert.Equal("", SelServer)
+        Assert.False(File.Exists(textFile))
+
+        File.WriteAllText(textFile, "SRV-A" & vbCrLf)
+        GetServer()
+        Assert.Equal("SRV-A", SelServer)
+        Assert.Equal("SRV-A", Setting("ServerName"))
+        Assert.False(File.Exists(textFile))
+
+        File.WriteAllText(textFile, "SRV-B")
+        GetServer()
+        Assert.Equal("SRV-A", SelServer)
+        Assert.True(File.Exists(textFile))
+    End Sub
+
+    <Fact>
+    Public Sub WriteLogAppendsAlignedLines()
+        WriteLog(2000, "TrendsExe.Sub Main()", "started")
+        WriteLog(123456, New String("m"c, 60), "capped")
+        Dim lines = File.ReadAllLines(Path.Combine(WrkDir, "1033.eventslog.txt"))
+        Assert.Equal(2, lines.Length)
+        Assert.EndsWith("  2000  TrendsExe.Sub Main()" & Space(30) & "started", lines(0))
+        Assert.EndsWith(" 99999  " & New String("m"c, 30) & Space(20) & "capped", lines(1))
+    End Sub
+
+    <Fact>
+    Public Sub ServerDialogOkSavesTheServerAndReadsSysInfo()
+        Dim share = NewFolder()
+        SetSysInfo(42, share, "SRV1")
+        DeleteSetting("Trends", "Settings", "ServerName")
+        Using dialog As New DBSettingsFrm()
+            dialog.Show()
+            dialog.Text1.Text = "127.0.0.1"
+            dialog.Command2.PerformClick()
+        End Using
+        Assert.False(NoConnect)
+        Assert.Equal("127.0.0.1", Setting("ServerName"))
+        Assert.Equal("42", Setting("School_ID"))
+        Assert.Equal(share, Setting("ServerPath"))
+        Assert.Equal("SRV1", Setting("ServerNM"))
+        Assert.Equal(42, g_Lng_SysIdNum)
+        Assert.Equal(share, ServerDir)
+    End Sub
+
+    <Fact>
+    Public Sub SplashReadsSysInfoThroughDataAccess()
+        Dim share = NewFolder()
+        SetSysInfo(7, share, "SRV2")
+        Using splash As New TrendsExe()
+            GetType(TrendsExe).GetMethod("GetSchoolInfo", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(splash, Nothing)
+        End Using
+        Assert.False(NoConnect)
+        Assert.Equal("7", Setting("School_ID"))
+        Assert.Equal(share & "\", Setting("ServerPath"))
+        Assert.Equal("SRV2", Setting("ServerNM"))
+        Assert.Equal(share & "\", ServerDir)
+    End Sub
+
+    <Fact>
+    Public Sub DataAccessIsNotConnectedWhenTheServerCannotBeReached()
+        SaveSetting("Trends", "Settings", "ServerName", "127.0.0.2")
+        Using da As New DataAccess()
+            Assert.Equal(0, da.GetDataTable("SELECT * FROM SYS_INFO", Nothing).Rows.Count)
+            Assert.False(da.l_ServiceConnected)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OfflineSettingsRoundTripAndListedNamesTakeTheirCasing()
+        SaveSettingDB("Trends", "Checks", "Printer", "P1")
+        Assert.Equal("P1", GetSettingDB("Trends", "Checks", "Printer"))
+        DeleteSettingDB("Trends", "Checks", "Printer")
+        Assert.Equal("none", GetSettingDB("Trends", "Checks", "Printer", "none"))
+        SaveSettingXml("Trends", "Settings", "ServerName2", "SRV9")
+        Assert.Equal("SRV9", GetSettingXml("Trends", "Settings", "ServerName2"))
+
+        Dim name = "servername"
+        Assert.True(DoStoreInXml(name))
+        Assert.Equal("ServerName", name)
+        Assert.Equal("WorkingDB", FixSettingName("workingdb"))
+        Assert.Equal("Printer", FixSettingName("Printer"))
+    End Sub
+
+    <Fact>
+    Public Sub AutoUpdateStartsUpdateClientForTrends()
+        ' A script stands in for UpdateClient.exe and writes down the arguments it was given.
+        Dim script = Path.Combine(WrkDir.TrimEnd("\"c), "UpdateClient.exe")
+        Dim argsFile = Path.Combine(WrkDir.TrimEnd("\"c), "args.txt")
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ""$@"" > '" & argsFile & "'" & vbLf)
+        Process.Start("chmod", "+x """ & script & """").WaitForExit()
+        school_id = "7"
+        ServerPath = "/srv/trends share\"
+        Dim updater As New UpdateClass()
+        For i = 1 To 50
+            If File.Exists(argsFile) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal("-ProductId:3 -InstitutionCode:7 -TrendsSharedPath:/srv/trends share", File.ReadAllText(argsFile).Trim())
+    End Sub
+End Class
