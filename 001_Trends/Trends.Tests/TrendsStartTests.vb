@@ -30,7 +30,7 @@ Public Class TrendsStartTests
         SaveSetting("Trends", "Settings", "ServerName", "127.0.0.1")
         Using da As New DataAccess()
             da.ExecuteCommand("DELETE FROM sys_info", Nothing)
-            da.ExecuteCommand("INSERT INTO sys_info VALUES (CAST(? AS integer), ?, ?)", {"@id", id.ToString(), "@path", share, "@name", serverName})
+            da.ExecuteCommand("INSERT INTO sys_info VALUES (CAST(@id AS integer), @path, @name)", {"@id", id.ToString(), "@path", share, "@name", serverName})
         End Using
     End Sub
 

@@ -39,21 +39,18 @@ Public Class DataAccess
     End Function
 
     ''' <summary>
-    ''' params holds name/value pairs. ODBC binds by position: where the SQL has "?" markers they
-    ''' take the values in the order given; otherwise each name written in the SQL becomes a
-    ''' marker, bound in the order the names appear.
+    ''' params holds name/value pairs. ODBC binds by position, so each name written in the SQL
+    ''' becomes a "?" marker, bound in the order the names appear.
     ''' </summary>
     Private Function NewCommand(ByVal sql As String, ByVal params As String(), ByVal timeout As Integer) As OdbcCommand
         Connect()
         Dim cmd As New OdbcCommand(sql, m_connection)
         cmd.CommandTimeout = timeout
-        If params Is Nothing Then Return cmd
+        If params Is Nothing OrElse params.Length < 2 Then Return cmd
         Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For i As Integer = 0 To params.Length - 2 Step 2
             values(params(i)) = params(i + 1)
-            If sql.Contains("?") Then cmd.Parameters.AddWithValue(params(i), params(i + 1))
         Next
-        If sql.Contains("?") OrElse values.Count = 0 Then Return cmd
         Dim pattern As String = "(" & String.Join("|", values.Keys.Select(Function(n) Regex.Escape(n))) & ")(?!\w)"
         For Each m As Match In Regex.Matches(sql, pattern, RegexOptions.IgnoreCase)
             cmd.Parameters.AddWithValue(m.Value, values(m.Value))

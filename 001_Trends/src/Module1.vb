@@ -144,7 +144,8 @@ Module Module1
 
             With TrendsBarPrcs
                 .StartInfo.UseShellExecute = True
-                .StartInfo.WorkingDirectory = WrkDir
+                ' WrkDir ends in a backslash, which is no folder name outside Windows.
+                .StartInfo.WorkingDirectory = WrkDir.TrimEnd("\"c)
                 .StartInfo.FileName = Path.Combine(WrkDir, "TrendsBar.Exe")
                 ' Unused slots in the array join as empty strings. Trim removes the trailing
                 ' spaces, so one switch gives just "-exitatmainlogin".

@@ -170,9 +170,9 @@ Friend Class TrendsExe
                             Dim file_time_difference As System.TimeSpan = Server_file_date.Subtract(Workstation_file_date)
                             ' TimeSpan parts carry the sign, so any gap under 2 minutes either way
                             ' counts as equal: server 10:00:00 against workstation 09:58:30 gives
-                            ' Minutes 1 and no copy, 10:03 against 10:00 gives 3 and a copy, and a
-                            ' workstation file newer by minutes also counts as equal.
-                            If file_time_difference.Hours = 0 And file_time_difference.Days = 0 And (file_time_difference.Minutes = 0 Or file_time_difference.Minutes < 2) And thebooleanvalue = True Then
+                            ' Minutes 1 and no copy, 10:03 against 10:00 gives 3 and a copy, and so
+                            ' does a workstation file newer by 2 minutes or more.
+                            If file_time_difference.Hours = 0 And file_time_difference.Days = 0 And (file_time_difference.Minutes = 0 Or Math.Abs(file_time_difference.Minutes) < 2) And thebooleanvalue = True Then
                                 Server_file_date = Workstation_file_date
                             End If
 

@@ -232,9 +232,9 @@ ErrorHandler:
     ' A file name from the version tables names a single file inside its folder.
     Private Function IsPlainFileName(ByVal name As String) As Boolean
         If String.IsNullOrEmpty(name) Then Return False
-        ' The invalid characters include both directory separators and the colon, so any name with
-        ' a folder or drive part fails.
-        If name.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then Return False
+        ' Outside Windows the invalid characters hold neither the backslash nor the colon, so both
+        ' directory separators and the colon are named too: any name with a folder or drive part fails.
+        If name.IndexOfAny(Path.GetInvalidFileNameChars().Concat({"\"c, "/"c, ":"c}).ToArray()) >= 0 Then Return False
         ' These contain no invalid characters but name directories, not files.
         If name = "." OrElse name = ".." Then Return False
         Return True

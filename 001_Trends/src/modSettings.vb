@@ -149,7 +149,8 @@ Public Module modSettings
 
     Public ReadOnly Property SettingsPath() As String
         Get
-            Return System.IO.Path.Combine(SettingsFolder(), XMLSETTINGS_FILENAME)
+            ' Joined with a backslash, as SaveSettingXml cuts the file name at the last one.
+            Return SettingsFolder() & "\" & XMLSETTINGS_FILENAME
         End Get
     End Property
 
@@ -810,7 +811,7 @@ Public Module modSettings
                     node.Attributes.SetNamedItem(xatr)
 
                     xatr = xdoc.CreateAttribute("settingName")
-                    xatr.Value = settingName
+                    xatr.Value = FixSettingName(settingName)
                     node.Attributes.SetNamedItem(xatr)
                 End If
 
