@@ -15,7 +15,7 @@ Public Class TrendsStartTests
         Next
     End Sub
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim folder = Path.Combine(Path.GetTempPath(), "trends-tests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder

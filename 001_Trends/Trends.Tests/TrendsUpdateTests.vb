@@ -7,12 +7,12 @@ Imports System.Windows.Forms
 ' with its unlock dialog. Every test starts behind the school licence check; none makes a licence
 ' file or enters an unlock code that could be valid.
 Public Class TrendsUpdateTests
-    Private ReadOnly share As String = NewFolder()
+    Private ReadOnly share As String = TrendsStartTests.NewFolder()
     Private ReadOnly serverTime As Date = New Date(2024, 3, 1, 10, 0, 0)
 
     Public Sub New()
         ' The work folder sits in a folder of its own, so a name that escapes it is seen.
-        WrkDir = Path.Combine(NewFolder(), "w") & "\"
+        WrkDir = Path.Combine(TrendsStartTests.NewFolder(), "w") & "\"
         Directory.CreateDirectory(WrkDir & "bin")
         For Each folder In {"Executables", "System", "custrpt"}
             Directory.CreateDirectory(Path.Combine(share, "autoupdate", folder))
@@ -20,12 +20,6 @@ Public Class TrendsUpdateTests
         ServerDir = share & "\"
         SaveSetting("Trends", "Settings", "TrendsUpdate", "False")
     End Sub
-
-    Private Shared Function NewFolder() As String
-        Dim folder = Path.Combine(Path.GetTempPath(), "trends-tests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return folder
-    End Function
 
     Private Shared Sub WriteFile(ByVal fileName As String, ByVal text As String, ByVal time As Date)
         Directory.CreateDirectory(Path.GetDirectoryName(fileName))
