@@ -2,7 +2,6 @@ using System;
 using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.IO;
-using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading.Tasks;
@@ -124,14 +123,15 @@ namespace UpdateClient.Services.Tests
         [Fact]
         public void ArchiveBringingUpdateClientRelaunchesStepOneThenStepTwo()
         {
-            var install = Folder("install");
-            foreach (var file in Directory.GetFiles(Bin).Where(f => !f.EndsWith(".Build") && !f.EndsWith(".log")))
-                File.Copy(file, Path.Combine(install, Path.GetFileName(file)));
-            File.WriteAllText(Path.Combine(install, "UpdateClient.json"), "{\"UpdateLocations\":[{\"BaseUri\":\"http://127.0.0.1:" + _port +
+            // UpdateClient.exe is installed in Treasury's own folder, and build 5 brings it again.
+            Directory.CreateDirectory(_treasury);
+            foreach (var file in Directory.GetFiles(Bin))
+                File.Copy(file, Path.Combine(_treasury, Path.GetFileName(file)));
+            File.WriteAllText(Path.Combine(_treasury, "UpdateClient.json"), "{\"UpdateLocations\":[{\"BaseUri\":\"http://127.0.0.1:" + _port +
                 "/\",\"Credentials\":{\"User\":\"updater\",\"Pass\":\"secret\"}}]}");
-            Publish(5, install);
+            Publish(5, _treasury);
 
-            var step0 = Process.Start(new ProcessStartInfo("mono", $"\"{Path.Combine(install, "UpdateClient.exe")}\" -ProductId:2 -InstitutionCode:7 -SiteCode:1")
+            var step0 = Process.Start(new ProcessStartInfo("mono", $"\"{Path.Combine(_treasury, "UpdateClient.exe")}\" -ProductId:2 -InstitutionCode:7 -SiteCode:1")
             { UseShellExecute = false, RedirectStandardOutput = true });
             // Steps 1 and 2 write to the same output, so it ends when the last of them has ended.
             var output = step0.StandardOutput.ReadToEndAsync();
@@ -142,6 +142,7 @@ namespace UpdateClient.Services.Tests
             Assert.Contains("Treasury has been updated.", output.Result);
             Assert.Equal("build 5", File.ReadAllText(Path.Combine(_treasury, "Treasury.exe")));
             Assert.Contains("\"BuildId\":5", File.ReadAllText(Path.Combine(_treasury, "UpdateClient.Build")));
+            Assert.Equal(File.ReadAllBytes(Path.Combine(Bin, "UpdateClient.exe")), File.ReadAllBytes(Path.Combine(_treasury, "UpdateClient.exe")));
         }
 
         private async Task CheckForUpdate(string pass, int port)

@@ -25,8 +25,10 @@ namespace UpdateClient
                 property.SetValue(settings, Convert.ChangeType(nameAndValue[1].Trim('"'), property.PropertyType));
             }
 
+            // The log lies outside every folder that an update copies; steps 0, 1 and 2 each write to it.
+            var updatesFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), @"CYBELIO\Updates");
             var logger = new LoggerConfiguration()
-                .WriteTo.File(Path.Combine(folder, "UpdateClient.log"))
+                .WriteTo.File(Path.Combine(updatesFolder, "UpdateClient.log"), shared: true)
                 .WriteTo.Console()
                 .CreateLogger();
             var updateService = new UpdateService(logger, settings);
