@@ -95,6 +95,12 @@ Public Class TrendsStartTests
         Assert.Equal(share & "\", Setting("ServerPath"))
         Assert.Equal("SRV2", Setting("ServerNM"))
         Assert.Equal(share & "\", ServerDir)
+        ' SQL with its own markers takes the values in the order given.
+        Using da As New DataAccess()
+            Dim rows = da.GetDataTable("SELECT * FROM sys_info WHERE sysi_id_num = CAST(? AS integer) AND sysi_server_name = ?", {"@id", "7", "@name", "SRV2"}).Rows
+            Assert.Equal(1, rows.Count)
+            Assert.Equal("SRV2", rows(0)("sysi_server_name"))
+        End Using
     End Sub
 
     <Fact>
@@ -124,18 +130,60 @@ Public Class TrendsStartTests
 
     <Fact>
     Public Sub AutoUpdateStartsUpdateClientForTrends()
-        ' A script stands in for UpdateClient.exe and writes down the arguments it was given.
-        Dim script = Path.Combine(WrkDir.TrimEnd("\"c), "UpdateClient.exe")
-        Dim argsFile = Path.Combine(WrkDir.TrimEnd("\"c), "args.txt")
-        File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ""$@"" > '" & argsFile & "'" & vbLf)
-        Process.Start("chmod", "+x """ & script & """").WaitForExit()
-        school_id = "7"
-        ServerPath = "/srv/trends share\"
-        Dim updater As New UpdateClass()
-        For i = 1 To 50
-            If File.Exists(argsFile) Then Exit For
-            Threading.Thread.Sleep(100)
+        ' UpdateClient.exe as the solution builds it, with its libraries, in the work folder; the
+        ' update server stand-in holds a query for school 7's Trends, which the updater saves.
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory
+        For Each file In Directory.GetFiles(bin)
+            IO.File.Copy(file, Path.Combine(WrkDir.TrimEnd("\"c), Path.GetFileName(file)))
         Next
-        Assert.Equal("-ProductId:3 -InstitutionCode:7 -TrendsSharedPath:/srv/trends share", File.ReadAllText(argsFile).Trim())
+        Dim data = NewFolder(), programFiles = NewFolder()
+        Directory.CreateDirectory(Path.Combine(data, "3", "queries", "7"))
+        File.WriteAllText(Path.Combine(data, "3", "queries", "7", "Fix.sql"), "UPDATE a SET b = 1")
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        File.WriteAllText(Path.Combine(WrkDir, "UpdateClient.json"), "{""UpdateLocations"":[{""BaseUri"":""http://127.0.0.1:" & port &
+                          "/"",""Credentials"":{""User"":""updater"",""Pass"":""secret""}}]}")
+        Environment.SetEnvironmentVariable("ProgramFiles(x86)", programFiles)
+        Dim query = Path.Combine(programFiles, "CYBELIO", "Trends 2000", "Queries", "Fix.sql")
+        Using server = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(bin, "UpdaterApi.exe") & """ " & port & " """ & data & """ updater secret") With
+                                     {.UseShellExecute = False, .RedirectStandardOutput = True})
+            server.StandardOutput.ReadLine()
+            school_id = "7"
+            ServerPath = "/srv/trends share\"
+            Dim updater As New UpdateClass()
+            For i = 1 To 100
+                If File.Exists(query) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            server.Kill()
+        End Using
+        Assert.Equal("UPDATE a SET b = 1", File.ReadAllText(query))
+    End Sub
+
+    <Fact>
+    Public Sub TrendsExeStartsWithItsLibrariesInBin()
+        ' A copy of the build as TrendsUpdate leaves it, its libraries moved into bin; the run gets
+        ' a HOME of its own, so it keeps no settings of the tests.
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory, folder = NewFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "bin"))
+        For Each file In Directory.GetFiles(bin, "*.dll")
+            IO.File.Copy(file, Path.Combine(folder, "bin", Path.GetFileName(file)))
+        Next
+        For Each name In {"Trends.exe", "Trends.exe.config"}
+            File.Copy(Path.Combine(bin, name), Path.Combine(folder, name))
+        Next
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(folder, "Trends.exe") & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("HOME") = NewFolder()
+        Dim log = Path.Combine(folder, "1033.eventslog.txt")
+        Using trends = Process.Start(start)
+            For i = 1 To 100
+                If File.Exists(log) OrElse trends.HasExited Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            If Not trends.HasExited Then Process.GetProcessById(trends.Id).Kill()
+        End Using
+        Assert.Contains("> > > Executing from directory: " & folder, File.ReadAllText(log))
     End Sub
 End Class

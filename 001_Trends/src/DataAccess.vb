@@ -39,14 +39,21 @@ Public Class DataAccess
     End Function
 
     ''' <summary>
-    ''' params holds name/value pairs. ODBC binds by position, so each name written in the SQL
-    ''' becomes a "?" marker, bound in the order the names appear.
+    ''' params holds name/value pairs. ODBC binds by position: SQL that holds "?" markers gets the
+    ''' values in the order given; otherwise each name written in the SQL becomes a "?" marker,
+    ''' bound in the order the names appear.
     ''' </summary>
     Private Function NewCommand(ByVal sql As String, ByVal params As String(), ByVal timeout As Integer) As OdbcCommand
         Connect()
         Dim cmd As New OdbcCommand(sql, m_connection)
         cmd.CommandTimeout = timeout
         If params Is Nothing OrElse params.Length < 2 Then Return cmd
+        If sql.Contains("?") Then
+            For i As Integer = 0 To params.Length - 2 Step 2
+                cmd.Parameters.AddWithValue(params(i), params(i + 1))
+            Next
+            Return cmd
+        End If
         Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For i As Integer = 0 To params.Length - 2 Step 2
             values(params(i)) = params(i + 1)

@@ -17,7 +17,7 @@ Public Class UpdateClass
                 .UseShellExecute = True
                 ' WrkDir ends in a backslash, which is no folder name outside Windows.
                 .WorkingDirectory = WrkDir.TrimEnd("\"c)
-                .FileName = Path.Combine(WrkDir, "UpdateClient.exe")
+                .FileName = Path.Combine(WrkDir.TrimEnd("\"c), "UpdateClient.exe")
                 ' A trailing backslash would escape the closing quote, so it is left off.
                 .Arguments = "-ProductId:" & TrendsProductId &
                              " -InstitutionCode:" & school_id &
