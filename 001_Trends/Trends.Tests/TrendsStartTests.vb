@@ -81,6 +81,21 @@ Public Class TrendsStartTests
         Assert.Equal("SRV1", Setting("ServerNM"))
         Assert.Equal(42, g_Lng_SysIdNum)
         Assert.Equal(share, ServerDir)
+
+        ' Opened by SetDBSettings, OK with a changed name asks for a restart.
+        SaveSetting("Trends", "Settings", "ServerName", "OLD")
+        Dim clicked = False
+        Using dialog As New DBSettingsFrm()
+            Dim texts = TrendsUpdateTests.Answering(Windows.Forms.DialogResult.Yes, Sub() dialog.SetDBSettings(),
+                                                    Sub(form)
+                                                        If clicked Then Return
+                                                        clicked = True
+                                                        dialog.Text1.Text = "127.0.0.1"
+                                                        dialog.Command2.PerformClick()
+                                                    End Sub)
+            Assert.Contains("Trends Must Be Restarted", texts.Single())
+        End Using
+        Assert.Equal("127.0.0.1", Setting("ServerName"))
     End Sub
 
     <Fact>
@@ -101,6 +116,23 @@ Public Class TrendsStartTests
             Assert.Equal(1, rows.Count)
             Assert.Equal("SRV2", rows(0)("sysi_server_name"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SplashStopsAtTheServerPathOrConnectionMessage()
+        ' A share that is not there is not kept, and the load goes no further.
+        SetSysInfo(7, Path.Combine(NewFolder(), "gone"), "SRV1")
+        Using splash As New TrendsExe()
+            Assert.Contains("Server Path Is Not Shared", TrendsUpdateTests.Answering(Windows.Forms.DialogResult.OK, AddressOf splash.Show).Single())
+        End Using
+        Assert.Equal("", Setting("ServerPath"))
+        ' Nor does it past an unreachable database.
+        SaveSetting("Trends", "Settings", "ServerPath", NewFolder())
+        SaveSetting("Trends", "Settings", "ServerName", "127.0.0.2")
+        Using splash As New TrendsExe()
+            Assert.Contains("Connection To The Trends Database", TrendsUpdateTests.Answering(Windows.Forms.DialogResult.OK, AddressOf splash.Show).Single())
+        End Using
+        Assert.DoesNotContain("An error has occured during load", File.ReadAllText(Path.Combine(WrkDir, "1033.eventslog.txt")))
     End Sub
 
     <Fact>

@@ -37,7 +37,7 @@ Public Class TrendsUpdateTests
 
     ' Runs action while a timer answers each message box with the given button and hands any other
     ' modal dialog to onDialog; returns the messages' texts.
-    Private Shared Function Answering(ByVal answer As DialogResult, ByVal action As Action, Optional ByVal onDialog As Action(Of Form) = Nothing) As List(Of String)
+    Friend Shared Function Answering(ByVal answer As DialogResult, ByVal action As Action, Optional ByVal onDialog As Action(Of Form) = Nothing) As List(Of String)
         Dim texts As New List(Of String)
         Using timer As New Timer With {.Interval = 200}
             AddHandler timer.Tick, Sub()

@@ -11,6 +11,7 @@ Friend Class DBSettingsFrm
 	End Sub
 	
 	Private Sub Command2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Command2.Click
+		Me.Tag = ""
 		SaveSettingXml("Trends", "Settings", "ServerName", Text1.Text)
 		GetSchoolInfo()
 		Me.Hide()
@@ -95,9 +96,12 @@ Friend Class DBSettingsFrm
 		End If
 		
 		ServerDir = ServerPath
+		Rs.Close()
+		Cn.Close()
 		Exit Sub
 ErrorHandler: 
 		NoConnect = True
+		If Not Cn Is Nothing AndAlso Cn.State <> 0 Then Cn.Close()
         MsgBox("A Connection To The Trends Database" & vbNewLine & _
         "Cannot Be Established!" & vbNewLine & vbNewLine & _
         "Please Contact Your System Administrator" & vbNewLine & _
@@ -126,8 +130,8 @@ ErrorHandler:
         Label1.Enabled = True
         Do
             ShowDialog()
-            ' Tag "99" is the cancel mark set by Command1 and by the designer default; the
-            ' settings are then not saved.
+            ' Tag "99" is the cancel mark set by Command1 and by the designer default, and OK
+            ' clears it; on cancel the settings are not saved.
             If Me.Tag = "99" Then
                 Me.Close()
                 Exit Sub
@@ -140,7 +144,7 @@ ErrorHandler:
                     Response = MsgBox("Trends Must Be Restarted For Changes" & vbNewLine & _
                                               "To Take Effect!" & vbNewLine & vbNewLine & _
                                               "Would You Like To Restart Trends Now?", _
-                                              vbQuestion + vbYesNo + vbCritical, _
+                                              vbQuestion + vbYesNo, _
                                               "Trends.exe - DBSettingsFrm > SetDBSettings")
                     If Response = vbNo Then Continue Do
                     NewWorkingDB = True

@@ -12,6 +12,7 @@ Friend Class TrendsExe
 	Private UpdateTrends As Boolean
 	Private TotalFiles As Integer
 	Private FileCtr As Integer
+	Private NoServerPath As Boolean
 	
 	
 	Private Sub TrendsUpdate()
@@ -273,6 +274,8 @@ Friend Class TrendsExe
             If ServerPath = "" Or Not Directory.Exists(ServerPath) Then
                 MsgBox($"The Server Path Is Not Shared Correctly Or Cannot Be Found! {vbCrLf & vbCrLf} Please Contact Your System Administrator For Further Assistance.", MsgBoxStyle.Critical, "Trends.exe - GetSchoolInfo")
                 Application.Exit()
+                NoServerPath = True
+                Return
             End If
 
             If Strings.Right(ServerDir, 1) <> "\" Then ServerDir = ServerDir & "\"
@@ -291,7 +294,7 @@ Friend Class TrendsExe
         Catch ex As Exception
 
             errorMark = "8c"
-            WriteLog(2100, "TrendsExe.GetSchoolInfo()", "Mark=" & errorMark)
+            WriteLog(2100, "TrendsExe.GetSchoolInfo()", "Mark=" & errorMark & "; " & ex.Message)
             GetServer()
             DBSettingsFrm.ShowDialog()
             DBSettingsFrm.Close()
@@ -330,11 +333,14 @@ Friend Class TrendsExe
             End If
 
             GetSchoolInfo()
+            ' The server path's message has been shown, and the application is exiting.
+            If NoServerPath Then Return
 
             errorMark = "4b"
             If NoConnect Then
                 MsgBox("A Connection To The Trends Database Could Not Be Established!" & vbNewLine & vbNewLine & "Please Contact Your System Administrator For Furthur Assistance!", MsgBoxStyle.Critical, "Trends.Exe - Load()")
                 Application.Exit()
+                Return
             End If
 
 

@@ -247,6 +247,7 @@ Module modCommonAPI
 			' Get the path from the ID
 			r = SHGetPathFromIDList(pidl.mkid.cb, path)
 			GetSpecialfolder = Left(path, InStr(path, vbNullChar) - 1)
+			CoTaskMemFree(pidl.mkid.cb)
 		Else
 			GetSpecialfolder = ""
 		End If

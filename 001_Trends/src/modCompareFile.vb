@@ -90,7 +90,7 @@ ConnectError:
         End If
 		
 		'Update Trends.exe
-        tmpPath = Environment.SystemDirectory
+        tmpPath = Environment.SystemDirectory & "\"
 		TrendsExe.pbLoading.Visible = True
 		TrendsExe.pbLoading.Value = 1
         ' The update runs on the UI thread, so DoEvents lets the form repaint between phases.
@@ -180,7 +180,7 @@ ConnectError:
                                     If LCase(Right(rs.Fields("fileName").Value, 3)) = "ocx" Or LCase(Right(rs.Fields("fileName").Value, 3)) = "dll" Then
                                         ' Shell does not wait here, so IsRegError reflects only
                                         ' the returned value, not the result of registration.
-                                        ReturnValue = Shell(winSysDir & "regsvr32.exe /s """ & Temp & """", AppWinStyle.MinimizedFocus, False)
+                                        ReturnValue = Shell(winSysDir & "\regsvr32.exe /s """ & Temp & """", AppWinStyle.MinimizedFocus, False)
                                         If ReturnValue = 0 Then
                                             IsRegError = True
                                         End If
@@ -214,10 +214,12 @@ ConnectError:
                 rs.MoveNext()
             Loop ' End Do While rs.EOF -- Loop
         End If ' End Not rs.EOF If
+        rs.Close()
 
         Exit Sub
 
 ErrorHandler:
+        If rs.State <> 0 Then rs.Close()
 
         MsgBox("Trends.exe Has Encountered An Error While" & vbNewLine & _
         "Attempting To Update Local Files!" & vbNewLine & vbNewLine & _

@@ -403,8 +403,11 @@ Public Module modSettings
                     DocFolder(0) = modCommonAPI.GetSpecialfolder(CSIDL_MYDOCUMENTS) & "\CYBELIO\"
 
                 Case Trends.modSettings.ExportFileType.PayrollReports
-                    If Microsoft.VisualBasic.Right(sPaths, 1) <> "\" Then sPaths = sPaths & "\"
-                    DocFolder(0) = sPaths & "PayrollRpts\"
+                    ' "None" is the default of an absent server path, which names no folder.
+                    If sPaths <> "None" Then
+                        If Microsoft.VisualBasic.Right(sPaths, 1) <> "\" Then sPaths = sPaths & "\"
+                        DocFolder(0) = sPaths & "PayrollRpts\"
+                    End If
 
             End Select       'Select Case ExportFileType
 
@@ -890,7 +893,7 @@ Public Module modSettings
             Dim xDoc As System.Xml.XmlDocument = GetSettingsDoc(settingsPath)
 
             Dim root As System.Xml.XmlNode = xDoc.SelectSingleNode("//root/settings")
-            Dim node_path As String = "//root/settings" & "/setting[@appName='" & appName & "' and @sectionName='" & sectionName & "' and @settingName='" & settingName & "']"
+            Dim node_path As String = "//root/settings" & "/setting[@appName='" & appName & "' and @sectionName='" & sectionName & "' and @settingName='" & FixSettingName(settingName) & "']"
             Dim node As System.Xml.XmlNode = xDoc.SelectSingleNode(node_path)
 
             If (Not node Is Nothing) Then

@@ -65,6 +65,12 @@ Namespace ADODB
             OdbcConnection.Open()
         End Sub
 
+        ' Closing what is not open raises, as ADO does.
+        Public Sub Close()
+            If State = 0 Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
+            OdbcConnection.Close()
+        End Sub
+
         Private Shared Function Value(ByVal builder As Common.DbConnectionStringBuilder, ByVal key As String) As String
             Dim found As Object = Nothing
             If builder.TryGetValue(key, found) Then Return CStr(found)
@@ -123,6 +129,14 @@ Namespace ADODB
     Public Class Recordset
         Friend Table As New DataTable()
         Private m_position As Integer
+        Private m_open As Boolean
+
+        ' 0 is closed, 1 is open, as for Connection.
+        Public ReadOnly Property State As Integer
+            Get
+                Return If(m_open, 1, 0)
+            End Get
+        End Property
 
         Public Sub Open(ByVal Source As Object, ByVal ActiveConnection As Object, ByVal CursorType As CursorTypeEnum, ByVal LockType As LockTypeEnum)
             Dim cn As Connection = ActiveConnection
@@ -134,6 +148,13 @@ Namespace ADODB
                 End Using
             End Using
             m_position = 0
+            m_open = True
+        End Sub
+
+        Public Sub Close()
+            If State = 0 Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
+            Table = New DataTable()
+            m_open = False
         End Sub
 
         Public ReadOnly Property EOF As Boolean
