@@ -52,13 +52,6 @@ namespace UpdateClient.Services.Tests
             return zip;
         }
 
-        /// <summary>Waits for the updater's Cleanup, which goes on after the update returns.</summary>
-        private static bool Gone(string folder)
-        {
-            for (int i = 0; i < 100 && Directory.Exists(folder); i++) Thread.Sleep(50);
-            return !Directory.Exists(folder);
-        }
-
         private ClientSettings Settings(int productId, string archivePath) => new ClientSettings
         {
             ProductId = productId, InstitutionCode = 7, SiteCode = 1, ArchivePath = archivePath, TrendsSharedPath = SharedPath
@@ -81,7 +74,7 @@ namespace UpdateClient.Services.Tests
             Assert.Equal(7, JsonConvert.DeserializeObject<BuildDto>(File.ReadAllText(Path.Combine(installed, "UpdateClient.Build"))).BuildId);
             Assert.False(File.Exists(Path.Combine(ProgramFolder, "UpdateClient.exe")));
             Assert.False(File.Exists(Path.Combine(installed, "Updater_Log.txt")));
-            Assert.True(Gone(Path.Combine(_root, "downloads", "build7")));
+            Assert.False(Directory.Exists(Path.Combine(_root, "downloads", "build7")));
         }
 
         [Fact]
@@ -133,7 +126,7 @@ namespace UpdateClient.Services.Tests
             Assert.True(File.Exists(Path.Combine(SharedPath, "Executables", "Trends.exe")));
             Assert.False(File.Exists(Path.Combine(SharedPath, "UpdateClient.exe")));
             Assert.Equal(10, (await UpdaterFactory.GetUpdater(3).GetCurrentBuildFromFile()).BuildId);
-            Assert.True(Gone(extracted));
+            Assert.False(Directory.Exists(extracted));
         }
 
         [Fact]

@@ -22,6 +22,7 @@ namespace UpdateClient.Services
         private readonly ClientSettings _clientSettings;
         private System.Timers.Timer _currentActionTimer;
         private string _currentAction = "";
+        private readonly object _currentActionLock = new object();
 
         public UpdateService(ILogger logger, ClientSettings clientSettings)
         {
@@ -71,13 +72,17 @@ namespace UpdateClient.Services
         {
             await Task.Run(() =>
             {
-                if (_currentAction.EndsWith("..."))
+                // The lock keeps a status set meanwhile from being overwritten with the old one.
+                lock (_currentActionLock)
                 {
-                    _currentAction = _currentAction.Replace("...", ".");
-                }
-                else
-                {
-                    _currentAction += ".";
+                    if (_currentAction.EndsWith("..."))
+                    {
+                        _currentAction = _currentAction.Replace("...", ".");
+                    }
+                    else
+                    {
+                        _currentAction += ".";
+                    }
                 }
 
                 ProgressChanged?.Invoke(this, new UpdateProgressEventArgs(_currentAction, null));
@@ -124,6 +129,7 @@ namespace UpdateClient.Services
 
                 if (result.Status == DownloadStatus.NoUpdateAvailable)
                 {
+                    _currentActionTimer.Stop();
                     UpdateProgress(_productName + " is currently up to date.", 100);
                     _logger.Information("No update available.");
                 }
@@ -150,17 +156,20 @@ namespace UpdateClient.Services
                     }
                     else if (updateResult.SuccessCode == SuccessCode.RestartUpdater)
                     {
+                        _currentActionTimer.Stop();
                         UpdateProgress("Updating CYBELIO Updater.", 100);
                         _logger.Information("Updating CYBELIO Updater.");
                     }
                     else
                     {
+                        _currentActionTimer.Stop();
                         UpdateProgress("Failed to update " + _productName + ".", -1);
                         _logger.Information("Failed to update " + _productName + ". Reason: " + updateResult.Message);
                     }
                 }
                 else
                 {
+                    _currentActionTimer.Stop();
                     UpdateProgress("Failed to download update for " + _productName + ".", -1);
                     _logger.Information("Failed to download update for " + _productName + ".  File on update server may not exist, or Updater may not have write permission on local machine.  Error returned was: " + result.ErrorMessage);
                 }
@@ -182,7 +191,7 @@ namespace UpdateClient.Services
 
         private void AppUpdater_ProgressChanged(object sender, UpdateProgressEventArgs e)
         {
-            _currentAction = e.ActionText;
+            lock (_currentActionLock) _currentAction = e.ActionText;
             UpdateProgress(e.ActionText, e.Progress);
             if (e.ActionText != null && e.ActionText != "")
             {
@@ -195,7 +204,7 @@ namespace UpdateClient.Services
         {
             if (!String.IsNullOrEmpty(text))
             {
-                _currentAction = text;
+                lock (_currentActionLock) _currentAction = text;
             }
             ProgressChanged?.Invoke(this, new UpdateProgressEventArgs(_currentAction, percent));
         }

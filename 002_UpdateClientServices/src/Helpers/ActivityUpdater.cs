@@ -99,7 +99,7 @@ namespace UpdateClient.Services.Helpers
                     _result.Message = "Failed to update files.";
                     return _result;
                 }
-                Cleanup();
+                await Cleanup();
             }
             catch (Exception e)
             {
@@ -259,7 +259,7 @@ namespace UpdateClient.Services.Helpers
         {
             UpdateFileProgressChanged(e.ActionText, e.Progress);
         }
-        private async void Cleanup()
+        private async Task Cleanup()
         {
             var extractTo = _updateArchivePath.Replace(".zip", "");
             DirectoryInfo extractedFiles = new DirectoryInfo(extractTo);
@@ -350,7 +350,7 @@ namespace UpdateClient.Services.Helpers
                 proc.StartInfo.FileName = executablePath;
                 proc.StartInfo.WorkingDirectory = Path.Combine(_destPath.FullName);
 
-                await Task.Run(() =>
+                using (proc) await Task.Run(() =>
                 {
                     return proc.Start();
                 });

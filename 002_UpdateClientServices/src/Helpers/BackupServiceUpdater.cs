@@ -96,7 +96,7 @@ namespace UpdateClient.Services.Helpers
                     return _result;
                 }
                 //cleanup files
-                Cleanup();
+                await Cleanup();
             }
             catch (Exception ex)
             {
@@ -224,7 +224,7 @@ namespace UpdateClient.Services.Helpers
         /// <summary>
         /// Clean up the update directory after the files are successfully updated.
         /// </summary>
-        private async void Cleanup()
+        private async Task Cleanup()
         {
             //delete the extracted update
             var updateDir = new DirectoryInfo(_updateArchivePath.Replace(".zip", ""));

@@ -120,7 +120,7 @@ namespace UpdateClient.Services.Helpers
                     return _result;
                 }
                 //cleanup files
-                Cleanup();
+                await Cleanup();
             }
             catch (Exception ex)
             {
@@ -313,7 +313,7 @@ namespace UpdateClient.Services.Helpers
         /// <summary>
         /// Clean up the update directory after the files are successfully updated.
         /// </summary>
-        private async void Cleanup()
+        private async Task Cleanup()
         {
             //delete the extracted update
             var updateDir = new DirectoryInfo(_updateArchivePath.Replace(".zip", ""));
@@ -356,7 +356,7 @@ namespace UpdateClient.Services.Helpers
                 p.StartInfo.UseShellExecute = true;
                 p.StartInfo.FileName = treasuryApp;
                 p.StartInfo.WorkingDirectory = Path.Combine(_destPath.FullName, "Treasury");
-                await Task.Run(() => p.Start());
+                using (p) await Task.Run(() => p.Start());
                 return true;
             }
             catch (Exception)

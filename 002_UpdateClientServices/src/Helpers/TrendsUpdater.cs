@@ -118,7 +118,7 @@ namespace UpdateClient.Services.Helpers
                     return _result;
                 }
                 //cleanup files
-                Cleanup();
+                await Cleanup();
             }
             catch (Exception ex)
             {
@@ -300,11 +300,7 @@ namespace UpdateClient.Services.Helpers
                 throw new Exception("No License File Available.");
             }
         }
-        /// <summary>
-        /// This is async void and is called without await, so UpdateFiles reports success before
-        /// the copy finishes, and its exceptions are swallowed.
-        /// </summary>
-        private async void copyBuildInfoFile()
+        private async Task copyBuildInfoFile()
         {
             var buildFilePath = Path.Combine(_trendsSharedPath, "Autoupdate");
             var buildFileName = "\\UpdateClient.Build";
@@ -322,8 +318,9 @@ namespace UpdateClient.Services.Helpers
                     //copy build file
                     File.Copy(buildFilePath + buildFileName, destPath, true);
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    throw new Exception("Error Copying Build File.", ex);
                 }
             }
         }
@@ -390,7 +387,7 @@ namespace UpdateClient.Services.Helpers
 
                 // Runs after the copy so the build file just copied to the shared folder is the
                 // one installed.
-                copyBuildInfoFile();
+                await copyBuildInfoFile();
                 return true;
             }
             catch (Exception ex)
@@ -408,7 +405,7 @@ namespace UpdateClient.Services.Helpers
         /// <summary>
         /// Clean up the update directory after the files are successfully updated.
         /// </summary>
-        private async void Cleanup()
+        private async Task Cleanup()
         {
             //delete the extracted update
             var updateDir = new DirectoryInfo(_updateArchivePath.Replace(".zip", ""));
@@ -468,7 +465,7 @@ namespace UpdateClient.Services.Helpers
                 p.StartInfo.UseShellExecute = true;
                 p.StartInfo.FileName = treasuryApp;
                 p.StartInfo.WorkingDirectory = destPath.FullName;
-                await Task.Run(() => p.Start());
+                using (p) await Task.Run(() => p.Start());
                 return true;
             }
             catch (Exception)
