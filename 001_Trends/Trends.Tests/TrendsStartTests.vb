@@ -126,7 +126,7 @@ Public Class TrendsStartTests
             Assert.Contains("Server Path Is Not Shared", TrendsUpdateTests.Answering(Windows.Forms.DialogResult.OK, AddressOf splash.Show).Single())
         End Using
         Assert.Equal("", Setting("ServerPath"))
-        ' Nor does it past an unreachable database.
+        ' Nor does it go past an unreachable database.
         SaveSetting("Trends", "Settings", "ServerPath", NewFolder())
         SaveSetting("Trends", "Settings", "ServerName", "127.0.0.2")
         Using splash As New TrendsExe()
