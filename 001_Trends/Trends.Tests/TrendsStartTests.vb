@@ -211,7 +211,7 @@ Public Class TrendsStartTests
         Dim log = Path.Combine(folder, "1033.eventslog.txt")
         Using trends = Process.Start(start)
             For i = 1 To 100
-                If File.Exists(log) OrElse trends.HasExited Then Exit For
+                If File.Exists(log) AndAlso File.ReadAllText(log).Contains("Executing from directory") OrElse trends.HasExited Then Exit For
                 Threading.Thread.Sleep(100)
             Next
             If Not trends.HasExited Then Process.GetProcessById(trends.Id).Kill()
