@@ -8,9 +8,7 @@ Imports System.IO
 Friend Class TrendsExe
 	Inherits System.Windows.Forms.Form
 
-	Private CopyMenusdb As Boolean
 	Private UpdateTrends As Boolean
-	Private TotalFiles As Integer
 	Private FileCtr As Integer
 	Private NoServerPath As Boolean
 	
@@ -36,7 +34,6 @@ Friend Class TrendsExe
 	End Sub
 
     Private Sub compareWorkDirectoryBinFiles()
-        Dim aExtensions() As String = {"*.ocx", "*.dll", "*.tlb"}
         Dim NbrOfFilesCopied As Short ' loads 
         Dim NbrOfFilesDel As Short 'cleans and deletes
         Dim sBinDir As String = Path.Combine(WrkDir, "bin")
@@ -91,10 +88,10 @@ Friend Class TrendsExe
     End Sub
 	
 	''' <summary>
-	''' Pattern 1 takes only .ocx, .dll and .tlb files; any other value takes every file. ServerPath
+	''' Pattern 1 takes only .ocx, .dll and .tlb files; any other value takes every file. SubFolder
 	''' must end in a backslash.
 	''' </summary>
-	Private Sub CheckFileDates(ByRef ServerPath As String, ByRef WorkingDir As String, ByVal Pattern As Integer)
+	Private Sub CheckFileDates(ByRef SubFolder As String, ByRef WorkingDir As String, ByVal Pattern As Integer)
 		'----------------------------------------------------------------------------------------
 		'This sub compares the dates from files in both server and local directories. 
 		'----------------------------------------------------------------------------------------
@@ -102,18 +99,18 @@ Friend Class TrendsExe
 		Dim Workstation_file_date As Date 'Last Modified Date From The Files On The Workstation
 		Dim Server_file_date As Date 'Last Modified Date From The Files On The Server
 		Dim LocalPath As String
-		Dim serveran As String
+		Dim serverFolder As String
 		Dim fileNames As Object
 		Dim FileCount As Integer
 		
-		serveran = Path.Combine(ServerDir, "autoupdate", ServerPath)
+		serverFolder = Path.Combine(ServerDir, "autoupdate", SubFolder)
         If Pattern = 1 Then
             ' The folder is read outside the Try, so a missing server folder throws to the caller
             ' and the remaining folders are skipped.
-            Dim directory = New DirectoryInfo(serveran)
+            Dim directory = New DirectoryInfo(serverFolder)
             fileNames = From f As FileInfo In directory.GetFiles().Cast(Of FileInfo)() Where (f.Extension = ".ocx" OrElse f.Extension = ".dll" OrElse f.Extension = ".tlb") Order By f.Name Select f
         Else
-            Dim directory = New DirectoryInfo(serveran)
+            Dim directory = New DirectoryInfo(serverFolder)
             fileNames = From f As FileInfo In directory.GetFiles().Cast(Of FileInfo)() Order By f.Name Select f
         End If
 
@@ -122,7 +119,7 @@ Friend Class TrendsExe
         Next
 
         Try
-			WriteLog(2100, "TrendsExe.CheckFileDates()", "Checking file dates from serverpath=" & ServerPath)
+			WriteLog(2100, "TrendsExe.CheckFileDates()", "Checking file dates from serverpath=" & SubFolder)
 
             ' WorkingDir is ByRef, so when the caller passes a variable, that variable gets the
             ' backslash too.
@@ -133,12 +130,12 @@ Friend Class TrendsExe
             For Each File As FileInfo In fileNames
 
                 Try
-                    Dim thebooleanvalue As Boolean = True
+                    Dim localFileExists As Boolean = True
                     FileCtr += 1
 
-                    ' Plain concatenation works only because ServerPath ends in a backslash, which
-                    ' makes serveran end in one too.
-                    If System.IO.File.Exists(serveran & File.Name) Then
+                    ' Plain concatenation works only because SubFolder ends in a backslash, which
+                    ' makes serverFolder end in one too.
+                    If System.IO.File.Exists(serverFolder & File.Name) Then
 
                         ' These two files are skipped but still advance FileCtr; menus.mdb is
                         ' copied separately in the Load handler.
@@ -146,7 +143,7 @@ Friend Class TrendsExe
                             Label1.Text = "Status: Checking - " & File.Name
                             System.Windows.Forms.Application.DoEvents()
 
-                            Dim freader As FileInfo = Nothing
+                            Dim localFile As FileInfo = Nothing
                             ' FileCtr keeps counting across all three CheckFileDates calls while
                             ' FileCount is per folder, so the ratio can pass 100 (11 of 4 gives
                             ' 275); this check keeps Value inside the bar's 0-100 range, which
@@ -157,14 +154,14 @@ Friend Class TrendsExe
 
                             System.Windows.Forms.Application.DoEvents()
 
-                            LocalPath = AppendLocalSubfolder(WorkingDir, ServerPath, File.Name)
+                            LocalPath = AppendLocalSubfolder(WorkingDir, SubFolder, File.Name)
 
                             If System.IO.File.Exists(LocalPath) Then
-                                freader = My.Computer.FileSystem.GetFileInfo(LocalPath)
+                                localFile = My.Computer.FileSystem.GetFileInfo(LocalPath)
                                 System.IO.File.SetAttributes(LocalPath, IO.FileAttributes.Normal)
-                                Workstation_file_date = freader.LastWriteTime
+                                Workstation_file_date = localFile.LastWriteTime
                             Else
-                                thebooleanvalue = False
+                                localFileExists = False
                             End If
 
                             Server_file_date = File.LastWriteTime
@@ -173,13 +170,13 @@ Friend Class TrendsExe
                             ' counts as equal: server 10:00:00 against workstation 09:58:30 gives
                             ' Minutes 1 and no copy, 10:03 against 10:00 gives 3 and a copy, and so
                             ' does a workstation file newer by 2 minutes or more.
-                            If file_time_difference.Hours = 0 And file_time_difference.Days = 0 And (file_time_difference.Minutes = 0 Or Math.Abs(file_time_difference.Minutes) < 2) And thebooleanvalue = True Then
+                            If file_time_difference.Hours = 0 And file_time_difference.Days = 0 And (file_time_difference.Minutes = 0 Or Math.Abs(file_time_difference.Minutes) < 2) And localFileExists = True Then
                                 Server_file_date = Workstation_file_date
                             End If
 
                             ' A missing local file always forces a copy, even when
                             ' Workstation_file_date still holds the previous file's date.
-                            If Server_file_date <> Workstation_file_date Or thebooleanvalue = False Then
+                            If Server_file_date <> Workstation_file_date Or localFileExists = False Then
                                 ' trends.exe is never copied here; the flag is set instead and is
                                 ' read and cleared by the next load.
                                 If LCase(File.Name) = LCase("trends.exe") Then
@@ -188,7 +185,7 @@ Friend Class TrendsExe
                                     System.IO.File.Copy(File.FullName, Path.Combine(WorkingDir, File.Name), True)
 
                                     System.Windows.Forms.Application.DoEvents()
-                                    If IsSystemFile(ServerPath, File.Name) Then
+                                    If IsSystemFile(SubFolder, File.Name) Then
                                         ' The backslash before regsvr32.exe must already be on
                                         ' winSysDir. Shell returns without waiting for the
                                         ' registration, and /s suppresses its dialogs.
@@ -216,11 +213,11 @@ Friend Class TrendsExe
     ''' <summary>
     ''' True only for files from the System folder, which are the only ones registered.
     ''' </summary>
-    Private Function IsSystemFile(ByVal ServerPath As String, ByRef FileName As String) As Boolean
+    Private Function IsSystemFile(ByVal SubFolder As String, ByRef FileName As String) As Boolean
 
-        If LCase(ServerPath) = "executables" & "\" And (LCase(Strings.Right(FileName, 3)) = "ocx" Or LCase(Strings.Right(FileName, 3)) = "dll") Then
+        If LCase(SubFolder) = "executables" & "\" And (LCase(Strings.Right(FileName, 3)) = "ocx" Or LCase(Strings.Right(FileName, 3)) = "dll") Then
             IsSystemFile = False
-        ElseIf LCase(ServerPath) = "system" & "\" Then
+        ElseIf LCase(SubFolder) = "system" & "\" Then
             IsSystemFile = True
         Else
 
@@ -233,11 +230,11 @@ Friend Class TrendsExe
     ''' <summary>
     ''' Used for the date check only; the copy itself always targets WorkingDir.
     ''' </summary>
-    Private Function AppendLocalSubfolder(ByVal WorkingDir As String, ByVal ServerPath As String, ByRef FileName As String) As String
+    Private Function AppendLocalSubfolder(ByVal WorkingDir As String, ByVal SubFolder As String, ByRef FileName As String) As String
 
         'dll files are moved down to "bin" in local dir. This solved the issue with prog being
         'unable to update .dll files due to file access perms.
-        If LCase(ServerPath) = "executables" & "\" And InStr(1, LCase(FileName), ".dll") > 0 Then
+        If LCase(SubFolder) = "executables" & "\" And InStr(1, LCase(FileName), ".dll") > 0 Then
             AppendLocalSubfolder = WorkingDir & "bin\" & FileName
         Else
             AppendLocalSubfolder = WorkingDir & FileName

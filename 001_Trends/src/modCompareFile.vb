@@ -1,10 +1,6 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 
-Imports System.Environment
-Imports System.Net.Sockets
-Imports Microsoft.Win32
 Imports System.IO
 
 Module modCompareFile
@@ -68,13 +64,13 @@ ConnectError:
 		Dim tmpPath As String
 		
         Dim ReturnValue As Double
-        Dim boolServerTrue As Boolean
+        Dim connected As Boolean
 
         ' No version table can be read without the database, so failure ends the whole
         ' application.
-        boolServerTrue = ConnectToMenusDB()
+        connected = ConnectToMenusDB()
 
-		If boolServerTrue = False Then
+		If connected = False Then
             MsgBox( _
             "A Connection Attempt To The Menus.mdb" & vbNewLine & _
             "Database Has Failed!" & vbNewLine & vbNewLine & _
@@ -122,12 +118,12 @@ ConnectError:
     End Sub
 
     ' Check And Update Files From Server.
-    Private Sub CheckTrendsFiles(ByRef strQuery As String, ByRef TempWrkDir As String, ByRef ServerPath As String, ByRef argRegChk As Boolean)
+    Private Sub CheckTrendsFiles(ByRef strQuery As String, ByRef targetDir As String, ByRef SubFolder As String, ByRef argRegChk As Boolean)
 
         Dim ReturnValue As Double,
-        dblLocalTime As Date,
-        dblServerTime As Date,
-        Temp As String
+        localTime As Date,
+        serverTime As Date,
+        localFile As String
 
         ' For each row, copies the file from the autoupdate share when it is missing locally or
         ' its time differs from lastupdate. Any error abandons the remaining rows and shows a
@@ -141,25 +137,25 @@ ConnectError:
         If Not rs.EOF Then
             Do While rs.EOF = False
                 ' A name that fails this check is skipped, so every copy target stays inside
-                ' TempWrkDir.
+                ' targetDir.
                 If Not IsPlainFileName(Convert.ToString(rs.Fields("fileName").Value)) Then
                     rs.MoveNext()
                     Continue Do
                 End If
-                If File.Exists(TempWrkDir & rs.Fields("fileName").Value) Then
+                If File.Exists(targetDir & rs.Fields("fileName").Value) Then
                     Select Case LCase(rs.Fields("fileName").Value)
                         ' These files are never replaced, even when out of date. Menus.mdb in
                         ' WrkDir is the database DBConnection holds open.
                         Case Is = "cmdmod.exe", "menus.mdb"
                             'Do Nothing.
                         Case Else
-                            Temp = TempWrkDir & rs.Fields("fileName").Value
-                            dblLocalTime = FileDateTime(Temp)
-                            dblServerTime = rs.Fields("lastupdate").Value
+                            localFile = targetDir & rs.Fields("fileName").Value
+                            localTime = FileDateTime(localFile)
+                            serverTime = rs.Fields("lastupdate").Value
                             ' DateDiff counts minute boundaries crossed. 10:00:10 against 10:01:50
                             ' gives 1 and is kept. 10:00:59 against 10:02:00 gives 2 and is
                             ' replaced, though only 61 seconds apart.
-                            If Math.Abs(DateDiff(DateInterval.Minute, dblServerTime, dblLocalTime)) < 2 Then
+                            If Math.Abs(DateDiff(DateInterval.Minute, serverTime, localTime)) < 2 Then
                                 ' Do Nothing.
                             Else
                                 Select Case LCase(rs.Fields("fileName").Value)
@@ -169,18 +165,18 @@ ConnectError:
                                         SaveSettingDB("Trends", "Settings", "TrendsUpdate", True)
                                     Case Else
                                         ' Change File Attribs, Kill File, and Copy File.
-                                        File.SetAttributes(Temp, System.IO.FileAttributes.Normal)
-                                        Kill(Temp)
+                                        File.SetAttributes(localFile, System.IO.FileAttributes.Normal)
+                                        Kill(localFile)
                                         ' File.Copy keeps the source's last-write time, which is
                                         ' what the next run compares with lastupdate.
-                                        File.Copy(ServerDir & "autoupdate\" & ServerPath & rs.Fields("fileName").Value, Temp)
+                                        File.Copy(ServerDir & "autoupdate\" & SubFolder & rs.Fields("fileName").Value, localFile)
                                         Application.DoEvents()
                                 End Select
                                 If argRegChk = True Then
                                     If LCase(Right(rs.Fields("fileName").Value, 3)) = "ocx" Or LCase(Right(rs.Fields("fileName").Value, 3)) = "dll" Then
                                         ' Shell does not wait here, so IsRegError reflects only
                                         ' the returned value, not the result of registration.
-                                        ReturnValue = Shell(winSysDir & "\regsvr32.exe /s """ & Temp & """", AppWinStyle.MinimizedFocus, False)
+                                        ReturnValue = Shell(winSysDir & "\regsvr32.exe /s """ & localFile & """", AppWinStyle.MinimizedFocus, False)
                                         If ReturnValue = 0 Then
                                             IsRegError = True
                                         End If
@@ -195,14 +191,14 @@ ConnectError:
                         Case Is = "cmdmod.exe", "menus.mdb", "trends.exe"
                             ' Do Nothing.
                         Case Else
-                            Temp = TempWrkDir & rs.Fields("fileName").Value
+                            localFile = targetDir & rs.Fields("fileName").Value
                             ' File Doesn't Exist Locally
                             ' ...Copy File
-                            File.Copy(ServerDir & "autoupdate\" & ServerPath & rs.Fields("fileName").Value, Temp)
+                            File.Copy(ServerDir & "autoupdate\" & SubFolder & rs.Fields("fileName").Value, localFile)
                             Application.DoEvents()
                             If argRegChk = True Then
                                 If LCase(Right(rs.Fields("fileName").Value, 3)) = "ocx" Or LCase(Right(rs.Fields("fileName").Value, 3)) = "dll" Then
-                                    ReturnValue = Shell(Environment.SystemDirectory & "\regsvr32.exe /s """ & Temp & """", AppWinStyle.MinimizedFocus, False)
+                                    ReturnValue = Shell(Environment.SystemDirectory & "\regsvr32.exe /s """ & localFile & """", AppWinStyle.MinimizedFocus, False)
                                     If ReturnValue = 0 Then
                                         IsRegError = True
                                     End If
