@@ -81,7 +81,7 @@ Module modCommonAPI
 
 		'// Grab the attributes of the file or directory so that we can use them to perform our consistency tests
 		Dim attributes As FileAttributes = GetFileAttributes(path)
-		Dim readOnly_Renamed As Boolean = (attributes And FileAttributes.ReadOnlyAttribute) = FileAttributes.ReadOnlyAttribute
+		Dim isReadOnly As Boolean = (attributes And FileAttributes.ReadOnlyAttribute) = FileAttributes.ReadOnlyAttribute
 		' The mask has every bit set, so this holds only when GetFileAttributes returned exactly
 		' its failure value, never for a real attribute combination.
 		Dim errorOccurred As Boolean = (attributes And FileAttributes.INVALID_HANDLE_VALUE) = FileAttributes.INVALID_HANDLE_VALUE
@@ -95,7 +95,7 @@ Module modCommonAPI
 				result = True
 
 			Case FilePermission.WritePermission, FilePermission.ChangePermission
-				result = Not readOnly_Renamed
+				result = Not isReadOnly
 
 		End Select
 		Return result
@@ -137,7 +137,7 @@ Module modCommonAPI
 	Declare Function SHBrowseForFolder Lib "shell32" Alias "SHBrowseForFolderA" (ByRef lpBrowseInfo As BrowseInfo) As Integer
 	Declare Function SHGetPathFromIDList Lib "shell32" Alias "SHGetPathFromIDListA" (ByVal pidl As Integer, ByVal pszPath As String) As Integer
     Declare Function SHSimpleIDListFromPath Lib "shell32" Alias "#162" (ByVal szPath As String) As Integer
-	Public Declare Sub CoTaskMemFree Lib "ole32" Alias "CoTaskMemFree" (ByVal PV_Renamed As Integer)
+	Public Declare Sub CoTaskMemFree Lib "ole32" Alias "CoTaskMemFree" (ByVal pv As Integer)
     Private Declare Sub CoCreateGuid Lib "ole32.dll" (ByRef pguid As Guid)
     Private Declare Function StringFromGUID2 Lib "ole32.dll" (ByVal rguid As Integer, ByVal lpsz As Integer, ByVal cchMax As Integer) As Integer
 
@@ -181,7 +181,7 @@ Module modCommonAPI
 	Public Const CSIDL_LOCAL_APPDATA As Integer = &H28
 	Public Const LMEM_FIXED As Integer = 0
 	Public Const LMEM_ZEROINIT As Integer = &H40
-	Public Const LPTR As Boolean = (LMEM_FIXED Or LMEM_ZEROINIT)
+	Public Const LPTR As Integer = (LMEM_FIXED Or LMEM_ZEROINIT)
 	Public Const CSIDL_DESKTOPDIRECTORY As Integer = &H10
 	''' <summary>
 	''' Returns the chosen file-system folder, or Nothing when the dialog is cancelled or the choice
@@ -243,7 +243,7 @@ Module modCommonAPI
 		If r = NOERROR Then
 			' Create a buffer
 			Dim path As String
-			path = Space(BIF_NONEWFOLDERBUTTON)
+			path = Space(512)
 			' Get the path from the ID
 			r = SHGetPathFromIDList(pidl.mkid.cb, path)
 			GetSpecialfolder = Left(path, InStr(path, vbNullChar) - 1)
@@ -255,8 +255,6 @@ Module modCommonAPI
 	
 	Function GetGUID() As String
         Dim gidReference As Guid
-        Dim abGuid(80) As Byte
-        Dim r As Integer
 
 		CoCreateGuid(gidReference)
 	End Function

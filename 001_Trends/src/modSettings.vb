@@ -16,7 +16,7 @@ Public Module modSettings
 
     Private Const XMLSETTINGS_FILENAME As String = "Settings.XML"
 
-    Dim _XmlSettingNames_settingNames As String()
+    Dim m_XmlSettingNames As String()
     ''' <summary>
     ''' Hosted mode depends only on the SchoolId environment variable being non-empty, and it is
     ''' re-read on every access.
@@ -111,13 +111,13 @@ Public Module modSettings
     ''' </summary>
     Public ReadOnly Property XmlSettingNames() As String()
         Get
-            If (_XmlSettingNames_settingNames Is Nothing) Then
+            If (m_XmlSettingNames Is Nothing) Then
                 '
                 ' Note: because server name is indexed and we are using "case-sensitive" check settings with the same name like defalt ones can be stored in xml by mistake
                 '
-                _XmlSettingNames_settingNames = New String() {"ServerName", "ServerName2", "ServerNM", "WorkingDB"}
+                m_XmlSettingNames = New String() {"ServerName", "ServerName2", "ServerNM", "WorkingDB"}
             End If
-            Return _XmlSettingNames_settingNames
+            Return m_XmlSettingNames
         End Get
     End Property
 
@@ -135,15 +135,15 @@ Public Module modSettings
         End Get
     End Property
 
-    Dim _TrendsRegSections_sections As String()
+    Dim m_TrendsRegSections As String()
     Public ReadOnly Property TrendsRegSections() As String()
         Get
-            If (_TrendsRegSections_sections Is Nothing) Then
+            If (m_TrendsRegSections Is Nothing) Then
                 ' ExportUserSettings reads these sections in this order.
-                _TrendsRegSections_sections = New String() {"Missing Key", "AuthPay", "Checks", "EmplInfo", "Inventory", "Inventory Reports",
+                m_TrendsRegSections = New String() {"Missing Key", "AuthPay", "Checks", "EmplInfo", "Inventory", "Inventory Reports",
                                                          "Leave", "Personnel", "PrintPO", "PyrlReports", "Requisitions", "Settings"}
             End If
-            Return _TrendsRegSections_sections
+            Return m_TrendsRegSections
         End Get
     End Property
 
@@ -335,7 +335,7 @@ Public Module modSettings
         Else 'If bIsOnCloud Then
 
             ' These are needed because we have different paths for different versions of windows.
-            Dim CSIDL_MYDOCUMENTS As Object = 5
+            Dim CSIDL_MYDOCUMENTS As Integer = CSIDL_PERSONAL
 
 
             Select Case documentType
@@ -402,7 +402,7 @@ Public Module modSettings
                 Case ExportFileType.Cybelio
                     DocFolder(0) = modCommonAPI.GetSpecialfolder(CSIDL_MYDOCUMENTS) & "\CYBELIO\"
 
-                Case Trends.modSettings.ExportFileType.PayrollReports
+                Case ExportFileType.PayrollReports
                     ' "None" is the default of an absent server path, which names no folder.
                     If sPaths <> "None" Then
                         If Microsoft.VisualBasic.Right(sPaths, 1) <> "\" Then sPaths = sPaths & "\"
@@ -999,7 +999,6 @@ Public Module modSettings
     ''' becomes "WorkingDB". Any other name comes back unchanged.
     ''' </summary>
     Public Function FixSettingName(ByVal settingName As String) As String
-        FixSettingName = Nothing
         DoStoreInXml(settingName)
         Return settingName
     End Function
