@@ -55,7 +55,7 @@ Friend Class DBSettingsFrm
 
         Rs = New Recordset
         SSQL = "select * from sys_info"
-        Rs.Open(SSQL, CType(Cn, Object), CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
+        Rs.Open(SSQL, Cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
 
         ' Only the first row of sys_info is read. An empty table raises an error here and goes to
         ' ErrorHandler.
@@ -122,7 +122,6 @@ ErrorHandler:
         ServerPath = GetSettingDB("Trends", "Settings", "ServerPath", "None")
         Dim NewWorkingDB As Boolean = False
         Dim Response As Short
-        Dim WkServer As String
 
         Label2.Text = UCase(ServerPath)
         Text1.Text = ServerName

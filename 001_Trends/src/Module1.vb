@@ -73,7 +73,7 @@ Module Module1
         watch.Start()
         Try
             Dim strCmdArgs() As String = Command.Split()
-            Dim errorCode, limitcode, argstr As String
+            Dim argstr As String
             Dim i, j As Short
             Dim arguments(10) As String
             ' Only the -exitatmainlogin switch is kept, and it is passed on to TrendsBar. All
