@@ -1,14 +1,11 @@
 using System;
-using System.Diagnostics;
-using System.ServiceProcess;
-using UpdateClient.Services.Models;
 
 namespace UpdateClient.Services
 {
     public static class CommonFunctions
     {
 
-        public static string BuildIdToProductName(int productId)
+        public static string ProductIdToProductName(int productId)
         {
             switch (productId)
             {

@@ -2,8 +2,6 @@ using Newtonsoft.Json;
 using Serilog;
 using System;
 using System.IO;
-using System.IO.Compression;
-using System.Net.Http;
 using System.Net.Http.Handlers;
 using System.Threading;
 using System.Threading.Tasks;
@@ -36,7 +34,7 @@ namespace UpdateClient.Services
                 AutoReset = true
             };
             _currentActionTimer.Elapsed += currentActionTimer_Elapsed;
-            _productName = CommonFunctions.BuildIdToProductName(clientSettings.ProductId);
+            _productName = CommonFunctions.ProductIdToProductName(clientSettings.ProductId);
             _logger = logger;
             _clientSettings = clientSettings;
         }
@@ -112,13 +110,13 @@ namespace UpdateClient.Services
 
             var currentBuild = await appUpdater.GetCurrentBuildFromFile();
 
-            var missingfiles = await appUpdater.CheckMissingFiles();
+            var missingFiles = await appUpdater.CheckMissingFiles();
 
             _logger.Information($"Program ParentPath: {await appUpdater.GetProgramParentPath()}");
 
-            await ClientApiHelper.DownloadUnnapliedQueries(_clientSettings, await appUpdater.GetProgramParentPath());
+            await ClientApiHelper.DownloadUnappliedQueries(_clientSettings, await appUpdater.GetProgramParentPath());
 
-            if (latestBuild.BuildId > currentBuild.BuildId || missingfiles == true)
+            if (latestBuild.BuildId > currentBuild.BuildId || missingFiles == true)
             {
                 UpdateProgress("Downloading latest version of " + _productName + ".", 0);
 
@@ -197,7 +195,7 @@ namespace UpdateClient.Services
             {
                 _logger.Information(e.ActionText);
             }
-            System.Threading.Thread.Sleep(1);
+            Thread.Sleep(1);
         }
 
         private void UpdateProgress(string text, int? percent)

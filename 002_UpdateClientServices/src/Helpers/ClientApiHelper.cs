@@ -60,7 +60,7 @@ namespace UpdateClient.Services.Helpers
         /// Saves each query that the server holds for this product and institution as
         /// programParentPath\Queries\Name, skipping those already there.
         /// </summary>
-        public static async Task DownloadUnnapliedQueries(ClientSettings clientSettings, string programParentPath)
+        public static async Task DownloadUnappliedQueries(ClientSettings clientSettings, string programParentPath)
         {
             var json = await GetString("api/queries?" + ProductQuery(clientSettings));
             if (json == null) return;
