@@ -1,12 +1,9 @@
 using System;
 using System.Diagnostics;
 using System.IO;
-using System.IO.Compression;
 using System.Reflection;
-using System.ServiceProcess;
 using System.Text;
 using System.Threading.Tasks;
-using System.Timers;
 using System.Xml;
 using ICSharpCode.SharpZipLib.Zip;
 using UpdateClient.Services.Models;
@@ -143,20 +140,20 @@ namespace UpdateClient.Services.Helpers
 
         public async Task<BuildDto> GetCurrentBuildFromFile()
         {
-            var _build = new BuildDto();
+            var build = new BuildDto();
             try
             {
                 var path = Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath);
                 string buildFilePath = Path.Combine(path, "UpdateClient.Build");
-                string patchJson = await Task.Run(() =>
+                string json = await Task.Run(() =>
                 {
                     return File.ReadAllText(buildFilePath);
                 });
-                _build = Newtonsoft.Json.JsonConvert.DeserializeObject<BuildDto>(patchJson);
+                build = Newtonsoft.Json.JsonConvert.DeserializeObject<BuildDto>(json);
             }
             catch
             { }
-            return _build;
+            return build;
         }
 
         public async Task<bool> CheckMissingFiles()
@@ -183,7 +180,6 @@ namespace UpdateClient.Services.Helpers
                 string folderFilter = null;
                 FastZip.ConfirmOverwriteDelegate confirmDelegate = null;
 
-                FileInfo zipFile = new FileInfo(_updateArchivePath);
                 var extractTo = _updateArchivePath.Replace(".zip", "");
                 DirectoryInfo extractedFiles = new DirectoryInfo(extractTo);
                 if (extractedFiles.Exists)

@@ -1,5 +1,4 @@
 using System;
-using System.Linq;
 using System.Diagnostics;
 using System.Threading.Tasks;
 using System.Reflection;
@@ -179,7 +178,7 @@ namespace UpdateClient.Services.Helpers
             {
                 // The build file is read from the folder holding this assembly, not from the
                 // Treasury install folder.
-                string path = Path.GetDirectoryName(new Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath);
+                string path = Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath);
                 var buildFilePath = Path.Combine(path, "UpdateClient.Build");
                 var json = await Task.Run(() => File.ReadAllText(buildFilePath));
                 build = Newtonsoft.Json.JsonConvert.DeserializeObject<BuildDto>(json);
@@ -200,17 +199,17 @@ namespace UpdateClient.Services.Helpers
             var parentPath = await GetProgramParentPath();
             _destPath = new DirectoryInfo(parentPath);
 
-            var path1 = File.Exists(
+            var treasuryExists = File.Exists(
                 Path.Combine(_destPath.FullName, @"Treasury\Treasury.exe"));
-            var path2 = File.Exists(
+            var treasMxExists = File.Exists(
                 Path.Combine(_destPath.FullName, @"Treasury\TreasMX.exe"));
-            var path3 = File.Exists(
+            var serverClientExists = File.Exists(
                 Path.Combine(_destPath.FullName, @"Treasury\CYBELIO Server Client.exe"));
-            var path4 = File.Exists(
+            var wizardExists = File.Exists(
                 Path.Combine(_destPath.FullName, @"Treasury\CYBELIO OCAS Wizard.exe"));
 
             // Returns true as soon as any one of the four executables is absent.
-            if(!path1 || !path2 || !path3 || !path4)
+            if(!treasuryExists || !treasMxExists || !serverClientExists || !wizardExists)
             { return true; }
 
             return false;
@@ -287,8 +286,7 @@ namespace UpdateClient.Services.Helpers
 
                 var sourcePath = new DirectoryInfo(_updateArchivePath.Replace(".zip", ""));
                 var parentPath = await GetProgramParentPath(); 
-                // This local hides the _destPath field, so the field is left unchanged here.
-                var _destPath = new DirectoryInfo(parentPath);
+                var destPath = new DirectoryInfo(parentPath);
 
                 //copy the files to the destination.
                 FileCopier fileCopier = new FileCopier();
@@ -297,7 +295,7 @@ namespace UpdateClient.Services.Helpers
                 //ignore copying UpdateClient.exe and Updater_ files
                 //need to do it this way because .net framework doesn't support
                 //ignore file templates for directory copy
-                await Task.Run(() => { fileCopier.CopyFolderRecursive(sourcePath, _destPath, @"^(?:UpdateClient\.exe|Updater_.*)$", true); });
+                await Task.Run(() => { fileCopier.CopyFolderRecursive(sourcePath, destPath, @"^(?:UpdateClient\.exe|Updater_.*)$", true); });
 
                 return true;
             }

@@ -1,5 +1,4 @@
 using System;
-using System.Linq;
 using System.Diagnostics;
 using System.Threading.Tasks;
 using System.IO;
@@ -135,11 +134,10 @@ namespace UpdateClient.Services.Helpers
         {
             try
             {
-                // This local hides the _trendsSharedPath field. The value comes from that same
-                // field, so ClientSettings must already have been applied or the path is null and
-                // the catch returns MinValue.
-                var _trendsSharedPath = await GetTrendsSharedAutoUpdatePath();
-                _destPath = new DirectoryInfo(_trendsSharedPath);
+                // The value comes from the _trendsSharedPath field, so ClientSettings must already
+                // have been applied or the path is null and the catch returns MinValue.
+                var trendsSharedPath = await GetTrendsSharedAutoUpdatePath();
+                _destPath = new DirectoryInfo(trendsSharedPath);
 
 
                 // These paths sit directly under the shared path, while UpdateFiles deletes the
@@ -202,14 +200,14 @@ namespace UpdateClient.Services.Helpers
         public async Task<BuildDto> GetCurrentBuildFromFile()
         {
             var build = new BuildDto();
-            DirectoryInfo _destPath;
+            DirectoryInfo destPath;
             try
             {
                 var parentPath = await GetProgramParentPath();
-                _destPath = new DirectoryInfo(parentPath);
+                destPath = new DirectoryInfo(parentPath);
                 // Unlike Treasury, the build file is read from the Trends install folder, where
                 // copyBuildInfoFile places it.
-                var buildFilePath = Path.Combine(_destPath.FullName, "UpdateClient.Build");
+                var buildFilePath = Path.Combine(destPath.FullName, "UpdateClient.Build");
                 var json = await Task.Run(() => File.ReadAllText(buildFilePath));
                 build = Newtonsoft.Json.JsonConvert.DeserializeObject<BuildDto>(json);
             }
@@ -305,10 +303,8 @@ namespace UpdateClient.Services.Helpers
             var buildFilePath = Path.Combine(_trendsSharedPath, "Autoupdate");
             var buildFileName = "\\UpdateClient.Build";
             var programPath = await GetProgramParentPath();
-            var treasOcityDestPath = new DirectoryInfo(programPath);
-            // Path.Combine gets one pre-joined string, so the name lands directly in the Trends
-            // program folder.
-            var destPath = Path.Combine(new string[] { treasOcityDestPath.FullName + buildFileName });
+            var programFolder = new DirectoryInfo(programPath);
+            var destPath = programFolder.FullName + buildFileName;
             
             // A build file absent from the shared Autoupdate folder is skipped silently.
             if (File.Exists(buildFilePath + buildFileName))
@@ -367,10 +363,10 @@ namespace UpdateClient.Services.Helpers
 
                 var sourcePath = new DirectoryInfo(_updateArchivePath.Replace(".zip", ""));
                 var trendsSharedPath = await GetTrendsSharedAutoUpdatePath();
-                var _destPath = new DirectoryInfo(trendsSharedPath);
+                var destPath = new DirectoryInfo(trendsSharedPath);
                 // The existing updater copy is deleted before the copy step because the filter
                 // below keeps the new one from being copied over it.
-                var updateEXE = Path.Combine(_destPath.FullName, "Autoupdate", "Executables", "Updateclient.exe");
+                var updateEXE = Path.Combine(destPath.FullName, "Autoupdate", "Executables", "Updateclient.exe");
                 if(File.Exists(updateEXE))
                 {
                     File.Delete(updateEXE);
@@ -383,7 +379,7 @@ namespace UpdateClient.Services.Helpers
                 //ignore copying UpdateClient.exe and Updater_ files
                 //need to do it this way because .net framework doesn't support
                 //ignore file templates for directory copy
-                await Task.Run(() => { fileCopier.CopyFolderRecursive(sourcePath, _destPath, @"^(?:UpdateClient\.exe|Updater_.*)$",true); });
+                await Task.Run(() => { fileCopier.CopyFolderRecursive(sourcePath, destPath, @"^(?:UpdateClient\.exe|Updater_.*)$",true); });
 
                 // Runs after the copy so the build file just copied to the shared folder is the
                 // one installed.
@@ -417,7 +413,6 @@ namespace UpdateClient.Services.Helpers
             // The Executables and System folders under the local program folder are deleted
             // outright; the install lives in the shared path.
             var updateDirExecutables = new DirectoryInfo(Path.Combine(programPath,"Executables"));
-            programPath = await GetProgramParentPath();
             var updateDirSystem = new DirectoryInfo(Path.Combine(programPath, "System"));
 
             if (updateDirExecutables.Exists)
@@ -458,12 +453,12 @@ namespace UpdateClient.Services.Helpers
 
                 // Launches Trends.exe from the local program folder, not from the shared
                 // Executables folder.
-                var treasuryApp = Path.Combine(destPath.FullName, "Trends.exe");
+                var trendsApp = Path.Combine(destPath.FullName, "Trends.exe");
 
 
                 var p = new Process();
                 p.StartInfo.UseShellExecute = true;
-                p.StartInfo.FileName = treasuryApp;
+                p.StartInfo.FileName = trendsApp;
                 p.StartInfo.WorkingDirectory = destPath.FullName;
                 using (p) await Task.Run(() => p.Start());
                 return true;
