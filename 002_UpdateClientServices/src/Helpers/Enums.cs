@@ -21,4 +21,4 @@ namespace UpdateClient.Services.Helpers
         DownloadSuccess = 1,
         DownloadFailed = 2
     }
-};
+}

@@ -1,6 +1,5 @@
 using System;
 using System.Threading.Tasks;
-using UpdateClient.Services.Helpers;
 using UpdateClient.Services.Models;
 using UpdaterApi.Dto;
 

@@ -48,7 +48,7 @@ namespace UpdateClient.Services.Helpers
                 updateProcess.Start();
                 return true;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 return false;
             }
@@ -64,7 +64,6 @@ namespace UpdateClient.Services.Helpers
             {
                 var installPath = clientSettings.InstallPath;
                 var exeToUseForUpdate = Path.Combine(installPath, "UpdateClient.exe");
-                var currentPath = Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath);
 
                 var updateProcess = new Process();
                 updateProcess.StartInfo.UseShellExecute = true;
@@ -80,7 +79,7 @@ namespace UpdateClient.Services.Helpers
                 updateProcess.Start();
                 return true;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 return false;
             }

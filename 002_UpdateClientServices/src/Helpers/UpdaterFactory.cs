@@ -1,5 +1,3 @@
-using UpdateClient.Services.Helpers;
-
 namespace UpdateClient.Services.Helpers
 {
     /// <summary>

@@ -2,8 +2,6 @@ using System;
 using System.IO;
 using System.Reflection;
 using System.Threading.Tasks;
-using Newtonsoft.Json;
-using UpdateClient.Services.Helpers;
 using UpdateClient.Services.Models;
 using UpdaterApi.Dto;
 
@@ -18,7 +16,6 @@ namespace UpdateClient.Services.Helpers
         private UpdateResult _result = new UpdateResult { SuccessCode = SuccessCode.Success };
         public event EventHandler<UpdateProgressEventArgs> FileProgressChanged;
 
-        private string _updateArchivePath;
         private ClientSettings _clientSettings;
 
         public async Task<UpdateResult> UpdateAsync(ClientSettings clientSettings, BuildDto build)
