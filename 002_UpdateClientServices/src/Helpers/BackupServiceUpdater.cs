@@ -55,7 +55,7 @@ namespace UpdateClient.Services.Helpers
                     await Task.Run(() => { UpdateFileProgressChanged("Update for CYBELIO Updater found.  Restarting.", 100); });
                     _result.SuccessCode = SuccessCode.RestartUpdater;
                     _result.Message = "Update for CYBELIO Updater found.  Restarting.";
-                    //start upater update process and end application.
+                    //start updater update process and end application.
                     InitiateUpdaterUpdate(clientSettings);
                     return _result;
                 }

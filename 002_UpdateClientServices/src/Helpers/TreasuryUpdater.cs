@@ -12,7 +12,7 @@ namespace UpdateClient.Services.Helpers
     /// <summary>
     /// Handles updating the Treasury application.
     /// 
-    /// All processing methods in this class are fail-fast.  Any errors encountered will terminate execuution of the method and update _result
+    /// All processing methods in this class are fail-fast.  Any errors encountered will terminate execution of the method and update _result
     /// with the appropriate success code and message.
     /// </summary>
     public class TreasuryUpdater : UpdaterBase, IAppUpdater
@@ -72,7 +72,7 @@ namespace UpdateClient.Services.Helpers
                     await Task.Run(() => { UpdateFileProgressChanged("Update for CYBELIO Updater found.  Restarting.", 100); });
                     _result.SuccessCode = SuccessCode.RestartUpdater;
                     _result.Message = "Update for CYBELIO Updater found.  Restarting.";
-                    //start upater update process and end application.
+                    //start updater update process and end application.
                     InitiateUpdaterUpdate(clientSettings);
                     return _result;
                 }
